@@ -313,9 +313,9 @@ Public Class WebRemocon
                         ' tsid must equal the fixed value for that station's dbscs, so stations
                         ' sharing sid 161 are told apart. These are the same values the other
                         ' branches assign to cs 161.
-                        If TV_station(i).sid = sid Then
-                            If TV_station(i).sid = 161 Then
-                                If TV_station(i).dbscs = 2 Then
+                        If TV_station(i).ServiceId = sid Then
+                            If TV_station(i).ServiceId = 161 Then
+                                If TV_station(i).DbscsType = 2 Then
                                     If tsid = 16401L Then
                                         flg = 1
                                     End If
@@ -407,7 +407,7 @@ nextp:
                             ' Stations whose nidsid appears in the comma-separated NGStation_str
                             ' are skipped. The single-channel branch does not apply this list.
                             If Array.IndexOf(sjs, TV_station(i).nidsid) >= 0 Then GoTo nextc
-                            If Array.IndexOf(sjs, TV_station(i).sid) >= 0 Then GoTo nextc
+                            If Array.IndexOf(sjs, TV_station(i).ServiceId) >= 0 Then GoTo nextc
                             For p As Integer = 0 To TV_station(i).program.Length - 1
                                 Dim genre1 As Integer = Int(CInt(Val(TV_station(i).program(p).genre1)) Mod 100000 / 1000)
                                 If (genre1 = genre) Or (genre = 15 And (genre1 = 2 Or genre1 >= 8)) Then
@@ -428,7 +428,7 @@ nextp:
                                         Dim chlist_index As Integer = Array.IndexOf(ch_list, cs)
                                         If chlist_index >= 0 Then
                                             ts = ch_list(chlist_index).tsid
-                                            onid = ch_list(chlist_index).nid
+                                            onid = ch_list(chlist_index).NetworkId
                                         End If
                                     End If
                                     ' These fixed ids override anything found in ch_list for cs
@@ -447,12 +447,12 @@ nextp:
                                         ' product is computed in Long. 65536 * 65536 on its own
                                         ' would overflow Integer. For dbs 1, ts also fills the
                                         ' network position.
-                                        stationid = (ts * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).sid)).ToString
+                                        stationid = (ts * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).ServiceId)).ToString
                                     Else
                                         ' stationid = onid*4294967296 + ts*65536 + sid. With onid
                                         ' 4, ts 16401 and sid 161 that is 18254725281, the same
                                         ' packing that an fsid request is split by.
-                                        stationid = (onid * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).sid)).ToString
+                                        stationid = (onid * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).ServiceId)).ToString
                                     End If
                                     ' Lists what is airing now (started before now and ends after
                                     ' it) and what starts from now up to unix_end. Each row is
@@ -512,7 +512,7 @@ nextc:
                         For i As Integer = 0 To TV_station.Length - 1
                             If TV_station(i).program Is Nothing Then GoTo nextb
                             If Array.IndexOf(sjs, TV_station(i).nidsid) >= 0 Then GoTo nextb
-                            If Array.IndexOf(sjs, TV_station(i).sid) >= 0 Then GoTo nextb
+                            If Array.IndexOf(sjs, TV_station(i).ServiceId) >= 0 Then GoTo nextb
                             For p As Integer = 0 To TV_station(i).program.Length - 1
                                 Dim utime As Integer = TV_station(i).program(p).utime
                                 Dim utime_ = unix2time(utime).ToBinary.ToString
@@ -530,7 +530,7 @@ nextc:
                                     Dim chlist_index As Integer = Array.IndexOf(ch_list, cs)
                                     If chlist_index >= 0 Then
                                         ts = ch_list(chlist_index).tsid
-                                        onid = ch_list(chlist_index).nid
+                                        onid = ch_list(chlist_index).NetworkId
                                     End If
                                 End If
                                 If cs = 161 Then    'NHK
@@ -543,9 +543,9 @@ nextc:
                                     End If
                                 End If
                                 If dbs = 1 Then
-                                    stationid = (ts * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).sid)).ToString
+                                    stationid = (ts * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).ServiceId)).ToString
                                 Else
-                                    stationid = (onid * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).sid)).ToString
+                                    stationid = (onid * 65536 * 65536 + ts * 65536 + CLng(TV_station(i).ServiceId)).ToString
                                 End If
                                 ' A program is listed if it covers the first span (starts at or
                                 ' before t_start and ends after t_end) or starts after t_end2 and
