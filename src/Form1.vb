@@ -1236,6 +1236,14 @@ Public Class Form1
                                 fast_get_count = CInt(Val(sb(1)))
                                 log1write("fast_get_count=" & fast_get_count)
                                 read_ini += 1
+                            Case "ping_ip"
+                                ping_ip = Trim(sb(1))
+                                log1write("ping_ip=" & ping_ip)
+                                read_ini += 1
+                            Case "chart_url"
+                                chart_url = Trim(sb(1))
+                                log1write("chart_url=" & chart_url)
+                                read_ini += 1
                         End Select
                     End If
                 Next

@@ -89,7 +89,7 @@ Module M_番組表
                     If utime_now - last_get_BS > 86400 Then
                         log1write("BS放送局一覧を読み込んでいます")
 
-                        Dim h1 As String = get_html_by_webclient("https://tv.so-net.ne.jp/chart/23.action", "UTF-8", "")
+                        Dim h1 As String = get_html_by_webclient(chart_url & "23.action", "UTF-8", "")
 
                         Dim cnt As Integer = 1
                         ' BS pages are numbered bs1, bs2, …; the scan stops at the first missing
@@ -121,7 +121,7 @@ Module M_番組表
                     If utime_now - last_get_CS110 > 86400 Then  '前回取得時より１日経過している場合のみ
                         log1write("CS110放送局一覧を読み込んでいます")
 
-                        Dim h1 As String = get_html_by_webclient("https://tv.so-net.ne.jp/chart/cs110/e2list.action", "UTF-8", "")
+                        Dim h1 As String = get_html_by_webclient(chart_url & "cs110/e2list.action", "UTF-8", "")
 
                         ' cnt is a text position, not a count. Searching from cnt + 1 moves on to
                         ' the next link.
@@ -157,7 +157,7 @@ Module M_番組表
                     If utime_now - last_get_CSP > 86400 Then  '前回取得時より１日経過している場合のみ
                         log1write("プレミアム放送局一覧を読み込んでいます")
 
-                        Dim h1 As String = get_html_by_webclient("https://tv.so-net.ne.jp/chart/cs/skylist.action", "UTF-8", "")
+                        Dim h1 As String = get_html_by_webclient(chart_url & "cs/skylist.action", "UTF-8", "")
 
                         Dim cnt As Integer = h1.IndexOf("/chart/cs/")
                         Do Until cnt <= 0
@@ -264,7 +264,7 @@ Module M_番組表
                                     End If
 
                                     log1write(TV_station_search(j).name & "のページを読み込んでいます")
-                                    Dim h1 As String = "", url2 As String = "https://tv.so-net.ne.jp/chart/" & TV_station_search(j).urlstr
+                                    Dim h1 As String = "", url2 As String = chart_url & TV_station_search(j).urlstr
 
                                     ' Only terrestrial pages (numeric prefix, for example
                                     ' "23.action?group=10") and BS pages use the cache; CS pages

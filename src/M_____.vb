@@ -8,6 +8,7 @@ Module M_共通変数
     Public fast_get_count As Integer = 15
     Public WEB_wait_msec As Integer = 500 '番組表の取得は、間隔を開けないと正常に動かない。（かも。試験中）
     Public ping_ip As String = "www.yahoo.co.jp"
+    Public chart_url As String = "https://tv.so-net.ne.jp/chart/"
     ''' <summary>
     ''' Nothing means no BonDriver entries, and set_ch_list then leaves ch_list as Nothing.
     ''' </summary>

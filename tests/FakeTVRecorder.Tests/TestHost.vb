@@ -43,6 +43,7 @@ Module TestHost
         last_data_program = "" : last_data_station = "" : NGStation_str = "" : stations_sorted_str = ""
         skip_get_stations_list = 0 : fast_get = 1 : start_ok = 0 : TVRVLauncherFirsttime = 1
         next_interval_count = -1 : refresh_TV_station_search = 0
+        chiiki_code_str = "" : DigitalOnAir = 1 : BsEnabled = 1 : Cs110Enabled = 1 : CsPremiumEnabled = 0
         grid_dummy = New cellstructure(7, 499) {}
     End Sub
 
@@ -61,6 +62,15 @@ Module TestHost
         If Not f.IsDisposed Then f.quit.PerformClick()
         Pump(Function() f.IsDisposed, 5000)
     End Sub
+
+    ' 番組表サイトのスタンドインを、テストの番組表（タブ区切りの行）で空きポートに起動し、プログラムをそこへ向ける
+    Function StartSite(ParamArray lines As String()) As HttpListener
+        File.WriteAllLines("chart_site.tsv", lines, Text.Encoding.UTF8)
+        Dim port As Integer = FreePort()
+        chart_url = "http://127.0.0.1:" & port & "/chart/"
+        ping_ip = "127.0.0.1"
+        Return ChartSite.start_site(port, "chart_site.tsv")
+    End Function
 
     Function GetText(url As String) As String
         Dim wc As New WebClient()
