@@ -289,10 +289,9 @@ Public Class WebRemocon
                 Dim t_start2 As Integer = 0
                 Dim t_end2 As Integer = 0
 
-                ' t_start, t_end, t_start2 and t_end2 are still 0 here, so this test is always
-                ' false and fromflg becomes 1. Every program of the matched station is listed, and
-                ' the bounds read above are not applied.
-                If t_start > 0 And t_end > 0 And t_start2 > 0 And t_end2 > 0 Then
+                ' With the four bounds in the query, only programs in the two spans are listed;
+                ' without them fromflg becomes 1 and every program of the matched station is listed.
+                If str_start.Length > 0 And str_end.Length > 0 And str_or.Length > 0 And str_start2.Length > 0 Then
                     Dim real_start = DateTime.FromBinary(str_start)
                     Dim real_end = DateTime.FromBinary(str_end)
                     Dim real_start2 = DateTime.FromBinary(str_or)
