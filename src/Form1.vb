@@ -70,7 +70,7 @@ Public Class Form1
         ' A second process with the same name makes this one quit before the HTTP server starts.
         ' Context_quit 1 keeps FormClosing from turning the close into a minimize, and keeps Shown
         ' from loading data.
-        If System.Diagnostics.Process.GetProcessesByName(System.Diagnostics.Process.GetCurrentProcess.ProcessName).Length > 1 Then
+        If System.Diagnostics.Process.GetProcessesByName(System.Diagnostics.Process.GetCurrentProcess.ProcessName).Length > 1 Or count_mono_instance() > 0 Then
             'すでに起動していると判断する
             Context_quit = 1
             System.Threading.Thread.Sleep(5)
@@ -324,6 +324,23 @@ Public Class Form1
             log1_dummy = LogText
         End If
     End Sub
+
+    ''' <summary>
+    ''' Under Mono every other mono process is named mono-sgen, so the name check above never sees a
+    ''' second copy. This counts the other mono processes whose command line runs this same exe.
+    ''' </summary>
+    Private Function count_mono_instance() As Integer
+        Dim n As Integer = 0
+        Dim exe As String = System.IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location)
+        For Each p As Process In System.Diagnostics.Process.GetProcessesByName("mono-sgen")
+            Try
+                Dim args() As String = System.IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(ChrW(0))
+                If p.Id <> System.Diagnostics.Process.GetCurrentProcess.Id And Array.Exists(args, Function(a) System.IO.Path.GetFileName(a) = exe) Then n += 1
+            Catch ex As Exception
+            End Try
+        Next
+        Return n
+    End Function
 
     Private Sub launch_TVRVLauncher()
         Dim p() As Process = System.Diagnostics.Process.GetProcessesByName("tvrvlauncher")
@@ -739,17 +756,11 @@ Public Class Form1
                             Case "TextBoxChiiki"
                                 TextBoxChiiki.Text = Trim(sss(1))
                             Case "CheckBoxD"
-                                If sss(1) = "True" Then
-                                    CheckBoxD.Checked = True
-                                End If
+                                CheckBoxD.Checked = (sss(1) = "True")
                             Case "CheckBoxBS"
-                                If sss(1) = "True" Then
-                                    CheckBoxBS.Checked = True
-                                End If
+                                CheckBoxBS.Checked = (sss(1) = "True")
                             Case "CheckBoxCS110"
-                                If sss(1) = "True" Then
-                                    CheckBoxCS110.Checked = True
-                                End If
+                                CheckBoxCS110.Checked = (sss(1) = "True")
                             Case "CheckBoxCSP"
                                 If sss(1) = "True" Then
                                     CheckBoxCSP.Checked = True
