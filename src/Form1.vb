@@ -894,6 +894,9 @@ Public Class Form1
         Catch ex As Exception
             'ignore 
         End Try
+        ' Mono does not put NotifyIcon1 into components, so the form's Dispose leaves the tray
+        ' icon; its finalizer then runs as the process ends, and hangs or throws there.
+        NotifyIcon1.Dispose()
 
         str2file("FakeTVRecorder.log", LogText, "shift_jis", 1)
     End Sub

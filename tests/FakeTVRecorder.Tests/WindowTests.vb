@@ -235,7 +235,6 @@ Public Class WindowTests
         Return found.Trim().Length > 0
     End Function
 
-    ' トレイから表示し直す（ダブルクリック）は Mono では隠したウィンドウが最小化のまま戻らないので、ここでは確かめない
     <Fact>
     Sub Close_hides_to_the_tray_and_quit_closes()
         NewWorkDir()
@@ -243,15 +242,24 @@ Public Class WindowTests
         Dim wm As Process = Process.Start(New ProcessStartInfo("openbox") With {.UseShellExecute = False})
         Threading.Thread.Sleep(3000)
         Dim f As Form1 = StartForm("wwwport=" & FreePort() & vbCrLf & "close2min=1")
+        Dim icon_disposed As Boolean = False
+        AddHandler f.NotifyIcon1.Disposed, Sub() icon_disposed = True
         Try
             Assert.True(Pump(Function() OnScreen(), 5000), "表示されていません")
             f.Close()
             Assert.True(Pump(Function() Not OnScreen(), 5000), "隠れません")
             Assert.False(f.IsDisposed)
+            ' 隠した直後の表示はウィンドウマネージャーの最小化と競うので、終わるまで待ってからトレイアイコンのダブルクリック
+            Pump(Function() False, 1500)
+            GetType(Form1).GetMethod("NotifyIcon1_MouseDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).
+                Invoke(f, {f.NotifyIcon1, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+            Assert.True(Pump(Function() OnScreen(), 5000), "トレイから表示されません")
         Finally
             Quit(f)  'トレイメニューの「終了」
             wm.Kill()
         End Try
+        ' 残ったトレイアイコンは Mono ではプロセスの終わりに後始末され、そこで止まる
+        Assert.True(icon_disposed, "トレイアイコンが残っています")
     End Sub
 
     <Fact>
