@@ -264,7 +264,7 @@ Module M_番組表
                                     End If
 
                                     log1write(TV_station_search(j).name & "のページを読み込んでいます")
-                                    Dim h1 As String = "", url2 As String = chart_url & TV_station_search(j).urlstr
+                                    Dim h1 As String = "", url2 As String = chart_url & TV_station_search(j).urlstr, cache_hit As Integer = 0
 
                                     ' Only terrestrial pages (numeric prefix, for example
                                     ' "23.action?group=10") and BS pages use the cache; CS pages
@@ -278,6 +278,7 @@ Module M_番組表
                                     Else
                                         ' A usable cached page sets get_ok_flag, which skips the
                                         ' request delay further down.
+                                        cache_hit = 1
                                         If h1.IndexOf("現在このページをご利用いただけません") < 0 Then get_ok_flag = 1
                                     End If
 
@@ -286,12 +287,10 @@ Module M_番組表
                                     If h1.IndexOf("現在このページをご利用いただけません") < 0 Or h1.Length < 5000 Then
 
                                         If Val(TV_station_search(j).urlstr) > 0 Or TV_station_search(j).urlstr.IndexOf("bs") = 0 Then
-                                            ' On a cache hit the page is stored again with a new
-                                            ' timestamp, so a page reused on every run within 3000
-                                            ' s keeps being served from the cache. Cached copies
-                                            ' already have <wbr> removed because only the stored
-                                            ' download is cached.
-                                            set_cache(url2, h1)
+                                            ' Only a download is stored, so a cached page keeps
+                                            ' its first timestamp and expires after 3000 s. Cached
+                                            ' copies already have <wbr> removed.
+                                            If cache_hit = 0 Then set_cache(url2, h1)
                                             program_cnt = get_DBSCS_program(h1)
                                         ElseIf TV_station_search(j).urlstr.IndexOf("cs110/") = 0 Then
                                             Dim url3 As String = Instr_pickup(TV_station_search(j).urlstr, "cs110/", ".action", 0, Integer.MaxValue)

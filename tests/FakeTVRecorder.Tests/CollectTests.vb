@@ -157,6 +157,7 @@ Public Class CollectTests
                 changed(i) = changed(i).Replace("ドラマ", "変更後").Replace("買い物", "変更後").Replace("旅", "変更後")
             Next
             IO.File.WriteAllLines("chart_site.tsv", changed, Text.Encoding.UTF8)
+            html_cache(0).utime -= 2000  '地域ページは2000秒前に取得した
             LogText = ""
             get_TV_program()
         Finally
@@ -166,6 +167,8 @@ Public Class CollectTests
         Assert.Contains("CS110一覧：前回取得時より１日経過していないので取得を見送りました", LogText)
         Assert.Contains("地デジ　地域=23のページはキャッシュから取得しました", LogText)
         Assert.Contains("に取得済のデータを使用します", LogText)
+        ' キャッシュから使ったページは取得時刻のまま（3000秒で期限切れ）
+        Assert.True(time2unix(Now) - html_cache(0).utime >= 2000, "キャッシュの取得時刻が更新されました")
         Assert.Equal("ドラマ", Station("101024").program(1).title)
         Assert.Equal("旅", Station("200161").program(0).title)
         Assert.Equal("買い物", Station("500161").program(0).title)
