@@ -337,11 +337,10 @@ Public Class WebRemocon
                                 Dim duration_sec As Integer = TV_station(i).program(p).duration * 60
                                 Dim a_utime As Integer = utime + duration_sec
                                 Dim a_utime_ = unix2time(a_utime).ToBinary.ToString
-                                ' Because / binds tighter than Mod in VB, this is the genre code
-                                ' Mod 100, truncated: "1001" gives 1 and "12345" gives 45. The
-                                ' same formula is used in every branch, so genre numbers stay
-                                ' comparable.
-                                Dim genre1 As Integer = Int(CInt(Val(TV_station(i).program(p).genre1)) Mod 100000 / 1000)
+                                ' The major genre is the thousands of the genre code's last five
+                                ' digits: "2005" and "102005" give 2. The same formula is used
+                                ' in every branch, so genre numbers stay comparable.
+                                Dim genre1 As Integer = Int((CInt(Val(TV_station(i).program(p).genre1)) Mod 100000) / 1000)
                                 ' Each row is [fsid, start, end, duration in seconds, title,
                                 ' content, genre, fixed number]. Start and end are
                                 ' DateTime.ToBinary values, the same encoding the request's bounds
@@ -408,7 +407,7 @@ nextp:
                             If Array.IndexOf(sjs, TV_station(i).nidsid) >= 0 Then GoTo nextc
                             If Array.IndexOf(sjs, TV_station(i).ServiceId) >= 0 Then GoTo nextc
                             For p As Integer = 0 To TV_station(i).program.Length - 1
-                                Dim genre1 As Integer = Int(CInt(Val(TV_station(i).program(p).genre1)) Mod 100000 / 1000)
+                                Dim genre1 As Integer = Int((CInt(Val(TV_station(i).program(p).genre1)) Mod 100000) / 1000)
                                 If (genre1 = genre) Or (genre = 15 And (genre1 = 2 Or genre1 >= 8)) Then
                                     Dim utime As Integer = TV_station(i).program(p).utime
                                     Dim utime_ = unix2time(utime).ToBinary.ToString
@@ -522,7 +521,7 @@ nextc:
                                 Dim nidsid As String = TV_station(i).nidsid
                                 Dim dbs As Integer = Int(Val(nidsid) / 100000)
                                 Dim cs As Long = Val(nidsid) Mod 100000
-                                Dim genre1 As Integer = Int(CInt(Val(TV_station(i).program(p).genre1)) Mod 100000 / 1000)
+                                Dim genre1 As Integer = Int((CInt(Val(TV_station(i).program(p).genre1)) Mod 100000) / 1000)
                                 Dim ts As Long = 0
                                 Dim onid As Long = 1
                                 If Not ch_list Is Nothing Then

@@ -15,9 +15,9 @@ Public Class ApiTests
         ResetState()
         TV_station = {
             New TV_stationStructure With {.name = "総合", .nidsid = "101024", .ServiceId = "1024", .DbscsType = 1, .program = {
-                P("終了", now_u - 7200, 60, "1000"), P("放送中", now_u - 1800, 60, "1002"), P("1時間後", now_u + 3600, 30, "1008"), P("5時間後", now_u + 18000, 30, "1002")}},
-            New TV_stationStructure With {.name = "BS局", .nidsid = "200161", .ServiceId = "161", .DbscsType = 2, .program = {P("BS番組", now_u - 600, 60, "1009")}},
-            New TV_stationStructure With {.name = "CS局", .nidsid = "500161", .ServiceId = "161", .DbscsType = 5, .program = {P("CS番組", now_u - 600, 60, "1005")}}}
+                P("終了", now_u - 7200, 60, "100001"), P("放送中", now_u - 1800, 60, "102005"), P("1時間後", now_u + 3600, 30, "108001"), P("5時間後", now_u + 18000, 30, "102001")}},
+            New TV_stationStructure With {.name = "BS局", .nidsid = "200161", .ServiceId = "161", .DbscsType = 2, .program = {P("BS番組", now_u - 600, 60, "109001")}},
+            New TV_stationStructure With {.name = "CS局", .nidsid = "500161", .ServiceId = "161", .DbscsType = 5, .program = {P("CS番組", now_u - 600, 60, "105001")}}}
         ch_list = {New ch_liststructure With {.ServiceId = 1024, .tsid = 32736, .NetworkId = 32736}}
         port = FreePort()
         server = New WebRemocon("", port)
