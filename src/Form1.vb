@@ -872,6 +872,8 @@ Public Class Form1
                 Exit Sub
             End If
         End If
+        ' A second instance closed in Load (start_ok 0) leaves the running copy's files alone.
+        If start_ok = 0 Then Exit Sub
         ' The abort request (-1, shown as 中止指令中) is set before the timer stops and the backup is
         ' written.
         get_program_doing = -1
@@ -898,7 +900,7 @@ Public Class Form1
         ' icon; its finalizer then runs as the process ends, and hangs or throws there.
         NotifyIcon1.Dispose()
 
-        str2file("FakeTVRecorder.log", LogText, "shift_jis", 1)
+        If start_ok = 1 Then str2file("FakeTVRecorder.log", LogText, "shift_jis", 1)
     End Sub
 
     ''' <summary>

@@ -91,22 +91,22 @@ Module M_WEB
     Public Function get_html_by_webclient(url As String, enc_str As String, Optional UserAgent As String = "") As String
         Dim html As String = ""
         Try
-            Dim client As New System.Net.WebClient()
-            '必要に応じてリクエストを変更
-            If UserAgent.Length > 0 Then
-                client.Headers.Add("User-Agent", UserAgent)
-            End If
-            'データをダウンロードする
-            Dim st As System.IO.Stream = client.OpenRead(url)
-            '文字コードを指定する
-            Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding(enc_str)
-            '読み込む
-            Dim sr As New System.IO.StreamReader(st, enc)
-            html = sr.ReadToEnd()
-            '閉じる
-            sr.Close()
-            st.Close()
-            client.Dispose()
+            Using client As New System.Net.WebClient()
+                '必要に応じてリクエストを変更
+                If UserAgent.Length > 0 Then
+                    client.Headers.Add("User-Agent", UserAgent)
+                End If
+                'データをダウンロードする
+                Using st As System.IO.Stream = client.OpenRead(url)
+                    '文字コードを指定する
+                    Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding(enc_str)
+                    '読み込む
+                    Dim sr As New System.IO.StreamReader(st, enc)
+                    html = sr.ReadToEnd()
+                    '閉じる
+                    sr.Close()
+                End Using
+            End Using
         Catch ex As Exception
             log1write("【エラー】HTML取得に失敗しました[2]。" + ex.Message)
         End Try
@@ -124,7 +124,7 @@ Module M_WEB
         Dim html As String = ""
         Try
             Dim HttpReq = CType(WebRequest.Create(url), HttpWebRequest)
-            Dim HttpRes As HttpWebResponse
+            Dim HttpRes As HttpWebResponse = Nothing
             If UserAgent.Length > 0 Then
                 HttpReq.UserAgent = UserAgent
             End If
@@ -150,17 +150,19 @@ Module M_WEB
                 Dim responseUri As String = HttpRes.ResponseUri.ToString()
                 statusCode = HttpRes.StatusCode
                 statusDescription = HttpRes.StatusDescription
-                HttpRes.Close()
             Catch ex As WebException
                 If ex.Status = WebExceptionStatus.ProtocolError Then
                     Dim webRes As HttpWebResponse = CType(ex.Response, HttpWebResponse)
                     Dim responseUri As String = webRes.ResponseUri.ToString()
                     statusCode = webRes.StatusCode
                     statusDescription = webRes.StatusDescription
+                    webRes.Close()
                 Else
                     statusCode = 0
                     ex.Message.ToString()
                 End If
+            Finally
+                If HttpRes IsNot Nothing Then HttpRes.Close()
             End Try
             ' Only 200 counts as success; anything else returns a marker such as "[ERROR:404]", or
             ' "[ERROR:0]" when no response arrived, unlike the other fetchers, which return an

@@ -620,8 +620,8 @@ Module M_番組表
                             genre1 = Instr_pickup(html1, "cell-genre-", " ", genre1_top, nst)
                             If genre1.Length > 0 And IsNumeric(genre1) Then
                                 genre2 = Instr_pickup(html1, "cell-genre-", " ", genre1_top + 1, nst)
-                                If Not IsNumeric(genre1) Then
-                                    log1write("【エラー】" & program_title & " genre2が不正です。genre2=" & genre1)
+                                If Not IsNumeric(genre2) Then
+                                    log1write("【エラー】" & program_title & " genre2が不正です。genre2=" & genre2)
                                     genre2 = ""
                                 End If
                             Else
@@ -724,21 +724,22 @@ Module M_番組表
 
         If check_ip(ip) = 1 Then
             Try
-                Dim ping As System.Net.NetworkInformation.Ping = New System.Net.NetworkInformation.Ping()
-                If ping.Send(ip).Status = System.Net.NetworkInformation.IPStatus.Success Then
-                    ret = 1
-                End If
-                ping.Dispose()
+                Using ping As System.Net.NetworkInformation.Ping = New System.Net.NetworkInformation.Ping()
+                    If ping.Send(ip).Status = System.Net.NetworkInformation.IPStatus.Success Then
+                        ret = 1
+                    End If
+                End Using
             Catch ex As Exception
                 log1write(ip & "へのPing送信中にエラーが発生しました。" & ex.Message)
             End Try
         Else
             If ip.Length > 0 Then
                 Try
-                    Dim ping As System.Net.NetworkInformation.Ping = New System.Net.NetworkInformation.Ping()
-                    If ping.Send(ip).Status = System.Net.NetworkInformation.IPStatus.Success Then
-                        ret = 1
-                    End If
+                    Using ping As System.Net.NetworkInformation.Ping = New System.Net.NetworkInformation.Ping()
+                        If ping.Send(ip).Status = System.Net.NetworkInformation.IPStatus.Success Then
+                            ret = 1
+                        End If
+                    End Using
                 Catch ex As Exception
                     log1write(ip & "へのPing送信中にエラーが発生しました。" & ex.Message)
                 End Try

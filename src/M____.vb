@@ -77,7 +77,7 @@ Module M_放送局
             If M_共通変数.BonDrivers_path IsNot Nothing Then
                 For i = 0 To M_共通変数.BonDrivers_path.Length - 1
                     Dim s As String = M_共通変数.BonDrivers_path(i)
-                    Dim t As String = System.IO.Path.GetDirectoryName(s) & "\" & System.IO.Path.GetFileNameWithoutExtension(s) & ".ch2"
+                    Dim t As String = System.IO.Path.ChangeExtension(s, ".ch2")
                     If file_exist(t) = 1 Then
                         Dim ss As String() = file2line(t, "shift_jis")
                         If ss IsNot Nothing Then
