@@ -1267,7 +1267,7 @@ Public Class Form1
         End If
     End Function
 
-    Private Sub TextBoxTVRVLaunhcerPath_TextChanged(sender As Object, e As EventArgs) Handles TextBoxTVRVLauncherPath.TextChanged
+    Private Sub TextBoxTVRVLauncherPath_TextChanged(sender As Object, e As EventArgs) Handles TextBoxTVRVLauncherPath.TextChanged
         TVRVLauncher_path = TextBoxTVRVLauncherPath.Text.ToString
     End Sub
     Private Sub ButtonTVRVLauncherPath_Click(sender As Object, e As EventArgs) Handles ButtonTVRVLauncherPath.Click

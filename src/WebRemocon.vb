@@ -192,18 +192,18 @@ Public Class WebRemocon
                         ' substring matches. Everything else gets the bad-request page, and no
                         ' file is served from _wwwroot.
                         If url_path.ToLower.IndexOf("/webapi/gettable") >= 0 And url_pare.ToLower.IndexOf("from event") >= 0 Then
-                            Dim webCeema As String = make_reply_json(url_pare)
+                            Dim reply_str As String = make_reply_json(url_pare)
                             ' An empty reply, whether from no match or a caught error, becomes an
                             ' HTML page sent under the same Content-Type as a success.
-                            If webCeema.Length = 0 Then
-                                webCeema = ERROR_PAGE("request failed", "リクエストに失敗しました")
+                            If reply_str.Length = 0 Then
+                                reply_str = ERROR_PAGE("request failed", "リクエストに失敗しました")
                             End If
                             ' Mode 1 closes its StreamWriter, which also closes the output stream.
                             ' Other modes write UTF-8 bytes and retry once after 50 ms.
                             If html_publish_method = 1 Then
                                 Try
                                     Dim client_stream2 As New StreamWriter(res.OutputStream, Encoding.GetEncoding("UTF-8"))
-                                    client_stream2.WriteLine(webCeema)
+                                    client_stream2.WriteLine(reply_str)
                                     client_stream2.Flush()
                                     client_stream2.Close()
                                 Catch ex1 As Exception
@@ -214,10 +214,10 @@ Public Class WebRemocon
                                 Select Case cs.ToLower
                                     Case ""
                                     Case "shift_jis", "sjis"
-                                        webCeema = webCeema.Replace("charset=Shift_JIS", "charset=UTF-8")
+                                        reply_str = reply_str.Replace("charset=Shift_JIS", "charset=UTF-8")
                                     Case Else
                                 End Select
-                                buf = Encoding.UTF8.GetBytes(webCeema)
+                                buf = Encoding.UTF8.GetBytes(reply_str)
                                 Try
                                     res.OutputStream.Write(buf, 0, buf.Length)
                                 Catch ex1 As Exception
@@ -380,7 +380,7 @@ nextp:
             ElseIf where.IndexOf("genre") >= 0 Then
                 '▲ジャンル指定の番組一覧
                 Try
-                    Dim unix__now As Integer = time2unix(Now)
+                    Dim unix_now As Integer = time2unix(Now)
                     Dim tmp As String = Instr_pickup(para_str, "genre = ", " ORDER BY", 0, Integer.MaxValue)       'genre=1001
                     Dim genre As Integer = -1
                     If IsNumeric(tmp) Then
@@ -456,7 +456,7 @@ nextp:
                                     ' it) and what starts from now up to unix_end. Each row is
                                     ' [stationid, start, end, title, fixed number], with no
                                     ' duration, content or genre.
-                                    If (utime < unix__now And unix__now < a_utime) Or (utime >= unix__now And utime < unix_end) Then
+                                    If (utime < unix_now And unix_now < a_utime) Or (utime >= unix_now And utime < unix_end) Then
                                         works &= kugiri & "["
                                         works &= stationid & ","
                                         works &= utime_ & ","
