@@ -372,8 +372,8 @@ Public Class Form1
             For jj = 0 To TV_station.Length - 1
                 If Not TV_station(jj).program Is Nothing Then
                     For ll = 0 To TV_station(jj).program.Length - 1
-                        p_utime = CInt(TV_station(jj).program(ll).utime)
-                        p_duration = CInt(TV_station(jj).program(ll).duration) * 60
+                        p_utime = TV_station(jj).program(ll).utime
+                        p_duration = TV_station(jj).program(ll).duration * 60
                         n_utime = p_utime + p_duration
                         ' A station counts if any programme is on air now or starts later.
                         ' Duration is in minutes. Example: start 1000 and 30 minutes means it ends
@@ -404,7 +404,7 @@ Public Class Form1
             ' Rows are added or removed so the grid has exactly one row per station before any
             ' cell is written.
             If ii < TV_station_search.Length Then
-                DataGridViewPages.Rows.Add(CInt(TV_station_search.Length - ii))
+                DataGridViewPages.Rows.Add(TV_station_search.Length - ii)
             ElseIf ii > TV_station_search.Length Then
                 While ii > TV_station_search.Length
                     DataGridViewPages.Rows.RemoveAt(ii - 1)
@@ -833,7 +833,7 @@ Public Class Form1
                 s3 = "True"
                 fc = Color.DarkGray
             End If
-            DataGridViewPages.Rows(ii).Cells("g_check").Value = CType(s3, String)
+            DataGridViewPages.Rows(ii).Cells("g_check").Value = s3
             DataGridViewPages(0, ii).Style.BackColor = fc
             ' Keeps grid_dummy in step with the cell, so write_cell does not see a change on the
             ' next refresh.
@@ -1007,7 +1007,7 @@ Public Class Form1
                             TV_station(ti).DbscsType = CInt(Val(sa2(0)))
                             TV_station(ti).name = sa2(1) & ""
                             TV_station(ti).nidsid = sa2(2) & ""
-                            TV_station(ti).ServiceId = CStr(sa2(3))
+                            TV_station(ti).ServiceId = sa2(3)
                             ti += 1
 
                         End If

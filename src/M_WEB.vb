@@ -133,7 +133,6 @@ Module M_WEB
             HttpReq.KeepAlive = False
 
             Dim statusCode As Integer
-            Dim statusDescription As String
             Dim euc As Encoding
             Dim eucStr As String = ""
             Dim resStream As Stream
@@ -147,19 +146,14 @@ Module M_WEB
                 eucStr = sr.ReadToEnd()
                 sr.Close()
 
-                Dim responseUri As String = HttpRes.ResponseUri.ToString()
                 statusCode = HttpRes.StatusCode
-                statusDescription = HttpRes.StatusDescription
             Catch ex As WebException
                 If ex.Status = WebExceptionStatus.ProtocolError Then
                     Dim webRes As HttpWebResponse = CType(ex.Response, HttpWebResponse)
-                    Dim responseUri As String = webRes.ResponseUri.ToString()
                     statusCode = webRes.StatusCode
-                    statusDescription = webRes.StatusDescription
                     webRes.Close()
                 Else
                     statusCode = 0
-                    ex.Message.ToString()
                 End If
             Finally
                 If HttpRes IsNot Nothing Then HttpRes.Close()

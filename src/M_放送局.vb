@@ -88,14 +88,11 @@ Module M_放送局
                                 If sss.Length >= 9 AndAlso sss(0).IndexOf("名称") < 0 Then
 
                                     Dim c As Integer = 0
-                                    Dim find_id As Integer = -1
                                     If cl IsNot Nothing Then c = cl.Length
                                     ' Rows whose service id is 0 or non-numeric are skipped.
-                                    If find_id = -1 And Val(sss(5)) > 0 Then
+                                    If Val(sss(5)) > 0 Then
                                         ReDim Preserve cl(c)
-                                        Dim m As String = sss(0) '地域名称
-
-                                        cl(c).jigyousha = m
+                                        cl(c).jigyousha = sss(0) '地域名称
                                         cl(c).ServiceId = Val(sss(5))
                                         cl(c).chspace = Val(sss(1))
                                         cl(c).NetworkId = Val(sss(6))
@@ -110,7 +107,7 @@ Module M_放送局
                                         ' NetworkId * 2^32 + tsid * 65536 + ServiceId. For
                                         ' example, 1, 2, 3 gives 4294967296 + 131072 + 3 =
                                         ' 4295098371.
-                                        cl(c).fsid = (Long.Parse(cl(c).NetworkId) * 65536 * 65536 + Long.Parse(cl(c).tsid) * 65536 + cl(c).ServiceId).ToString
+                                        cl(c).fsid = (CLng(cl(c).NetworkId) * 65536 * 65536 + CLng(cl(c).tsid) * 65536 + cl(c).ServiceId).ToString
                                     End If
 
                                 End If

@@ -92,7 +92,6 @@ Public Class WebRemocon
                 End If
                 Try
                     _isWebStart = True
-                    Dim home As String = _wwwroot
                     ' The "+" wildcard binds every host name on this port. Without a URL
                     ' reservation or administrator rights, Start throws and the Catch below
                     ' reports it.
@@ -275,7 +274,6 @@ Public Class WebRemocon
                 ' has no Try, so the request ends in OnRequested's outer Catch with an empty
                 ' response.
                 Dim fsid As Long = CLng(Instr_pickup(para_str, "WHERE fsid = ", " ", 0, Integer.MaxValue))
-                Dim nid_id As Long = Int(fsid / 65536 * 65536)
                 Dim tsid As Long = Int(fsid / 65536) Mod 65536
                 Dim sid As Long = fsid Mod 65536
 
