@@ -296,7 +296,7 @@ Public Class Form1
                     End If
                     ' This runs even when the fetch was skipped because one was already running,
                     ' so the countdown restarts either way.
-                    set_next_integerval()
+                    set_next_interval()
                 End If
             End If
 
@@ -426,16 +426,16 @@ Public Class Form1
             write_station2grid()
 
             DataGridViewPages.ResumeLayout(False)
-            Dim tvrawork1 As String
-            tvrawork1 = ""
+            Dim stations_str As String
+            stations_str = ""
             For jj = 0 To TV_station_search.Length - 1
-                tvrawork1 = tvrawork1 & TV_station_search(jj).urlstr & vbCrLf
+                stations_str = stations_str & TV_station_search(jj).urlstr & vbCrLf
             Next
             ' station_sort.txt is rewritten only when the order changed. A rewrite also records
             ' stations that were missing from the file.
-            If Not tvrawork1 = stations_sorted_str Then
-                stations_sorted_str = tvrawork1
-                str2file("station_sort.txt", tvrawork1, "UTF-8", 1)
+            If Not stations_str = stations_sorted_str Then
+                stations_sorted_str = stations_str
+                str2file("station_sort.txt", stations_str, "UTF-8", 1)
                 log1write("番組順序を保存しました。")
             End If
         End If

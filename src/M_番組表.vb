@@ -382,7 +382,7 @@ Module M_番組表
             next_interval_count = 60
             log1write("再度60秒にきちんとデータ収集を行います")
         Else
-            set_next_integerval()
+            set_next_interval()
         End If
 
         ' The skip flag applies to one call only.
@@ -432,7 +432,7 @@ Module M_番組表
     ''' start_date's second plus 10; with start_date at :30 and now at :03 it becomes next_interval
     ''' + 20.
     ''' </summary>
-    Sub set_next_integerval()
+    Sub set_next_interval()
         Dim d1 As Date = Now
         If Second(d1) <= 5 Then
             next_interval_count = next_interval + Int(Second(start_date) / 3) + 10
