@@ -6,10 +6,6 @@ Public Class ApiTests
     Private port As Integer
     Private server As WebRemocon
 
-    Private Shared Function P(title As String, start As Integer, minutes As Integer, genre As String) As TV_program4stationStructure
-        Return New TV_program4stationStructure With {.title = title, .content = title & "の内容", .utime = start, .dtime = unix2time(start), .duration = minutes, .genre1 = genre}
-    End Function
-
     ' 地デジ1局（終わった番組・放送中・1時間後・5時間後）、BSとCS110のサービスID 161 が1局ずつ
     Private Sub Prepare()
         ResetState()

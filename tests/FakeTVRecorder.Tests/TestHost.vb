@@ -114,6 +114,11 @@ Module TestHost
         Return d
     End Function
 
+    ' 番組一つ（概要は「番組名の内容」）
+    Function P(title As String, start As Integer, minutes As Integer, Optional genre As String = "102001") As TV_program4stationStructure
+        Return New TV_program4stationStructure With {.title = title, .content = title & "の内容", .utime = start, .dtime = unix2time(start), .duration = minutes, .genre1 = genre}
+    End Function
+
     Function GetText(url As String) As String
         Dim wc As New WebClient()
         wc.Encoding = Text.Encoding.UTF8

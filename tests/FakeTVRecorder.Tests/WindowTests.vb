@@ -3,10 +3,6 @@ Imports System.Reflection
 Imports FakeTVRecorder
 
 Public Class WindowTests
-    Private Shared Function P(title As String, start As Integer, minutes As Integer) As TV_program4stationStructure
-        Return New TV_program4stationStructure With {.title = title, .content = title & "の内容", .utime = start, .dtime = unix2time(start), .duration = minutes, .genre1 = "102001"}
-    End Function
-
     ' 放送局を一覧に加え、タイマーがグリッドを作り直すまで待つ
     Private Sub FillGrid(f As Form1, ParamArray urlstrs As String())
         For Each u As String In urlstrs
